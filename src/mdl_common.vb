@@ -653,7 +653,7 @@ ERR_OWARI:
         ' it logs the absence and gives up without raising an error.
         liCnt = 0
         Do
-            xFILE.ProcWait()
+            xFILE.ProcWait(1)
             lsWork = Dir(asFilePath, FileAttribute.Normal)
             If liCnt > 20 And lsWork = "" Then
                 Pf_LogOutput("FLG出力", "フラグファイルが存在しない")
