@@ -415,7 +415,7 @@ Module mdl_common
                 If liProcID = 2 Then
                     '   データ最大サイズの取得（分割する為
                     Select Case Gs_INI_ProcID
-                        Case "卸発注", "OTC発注"
+                        Case "卸発注", "OTC発注", "OTC送信"
                             lsWork = xFILE.ReadIni(IniFilePath, "FIXSIZE", "HATYU")
                         Case "分譲送信", "小分発注"
                             lsWork = xFILE.ReadIni(IniFilePath, "FIXSIZE", "IDO")

@@ -500,10 +500,10 @@ Pf_RecvCoop_Err:
         End If
         If Gs_ErrMsg = "" Then
             If Ps_Msg <> "" Then
-                Gs_ErrMsg = "エラーNo.21:大倉データ受信処理にてエラーが発生しました。エラー内容：" _
+                Gs_ErrMsg = "エラーNo.21:コープデータ受信処理にてエラーが発生しました。エラー内容：" _
                            & Ps_Msg
             Else
-                Gs_ErrMsg = "エラーNo.21:大倉データ受信処理にてエラーが発生しました。エラー内容：" _
+                Gs_ErrMsg = "エラーNo.21:コープデータ受信処理にてエラーが発生しました。エラー内容：" _
                            & Ww_ErrMsg
             End If
         End If
