@@ -79,6 +79,7 @@ Partial Module mdl_sftp
 
             '新しいバージョンがあるか調べる
             '日付で調べる①PC上のバージョンがシンボルのデータより古い
+            Rtn = False
             If IsDate(Ls_Date_Server) = True Then
                 '比較
                 If Ls_Date_Local < Ls_Date_Server Then
@@ -422,6 +423,7 @@ ERROR_Renamed:
 
                             '新しいバージョンがあるか調べる
                             '日付で調べる①PC上のバージョンがシンボルのデータより古い
+                            Rtn = False
                             If IsDate(Ls_ReadDay_Server) = True Then
                                 '比較
                                 If Ls_ReadDay_Tenpo < Ls_ReadDay_Server Then
