@@ -152,7 +152,7 @@ Friend Class clsFile
 
     Public Function GetFile(ByRef asFilePath As String) As String
         Dim liPoint As Short
-        liPoint = InStrRev(asFilePath, "\")
+        liPoint = Math.Max(InStrRev(asFilePath, "\"), InStrRev(asFilePath, "/"))
         If liPoint = 0 Then
             GetFile = asFilePath
         Else
