@@ -98,7 +98,7 @@ int WaitForSingleObject(int pid, int ms)
     pfd.fd = fd;
     pfd.events = POLLIN;
     do
-        rc = poll(&pfd, 1, ms < 0 ? -1 : ms);
+        rc = poll(&pfd, 1, ms); /* a negative ms (INFINITE) waits for ever */
     while (rc < 0 && errno == EINTR);
     close(fd);
     return rc == 0 ? 258 : 0;
