@@ -103,7 +103,7 @@ Friend Class clsSftp
         lsCmdLine = lsCmdLine & " -b " & asCmdFile
         'SFTP接続先のURL
         lsCmdLine = lsCmdLine & " " & Gs_ConnUrl
-        'ホスト鍵を確認しない/接続を続行
+        'ホスト鍵がキャッシュにない・異なる場合は接続を中止(No.txtは空行=Return)
         lsCmdLine = lsCmdLine & " < " & Gs_SysPath & "\No.txt"
         'ファイル一覧取得の場合は以下を追加
         If obUseList Then

@@ -31,6 +31,8 @@ Public Class TestServer
         For liTry As Integer = 1 To 100
             Try
                 Using lxClient As New TcpClient("127.0.0.1", Port)
+                    ' PuTTY's cache takes this server's host key once, as its administrator accepts it.
+                    Sh("echo y | psftp -P " & Port & " -l x -pw x -b /dev/null 127.0.0.1 >/dev/null 2>&1; true")
                     Exit Sub
                 End Using
             Catch ex As SocketException

@@ -63,6 +63,15 @@ Public Class StartupTests
     End Sub
 
     <Fact>
+    Public Sub HostKeyNotInTheCache_EndsNo06AndTakesNothing()
+        Srv.User(U, "send")
+        Srv.Put("/" & U & "/send/22A.123456001.000001.dat", "first")
+
+        Assert.Equal("NG,エラーNo.06:センタへ接続できませんでした。", Prog.Run(Receive("CONNECT.SFTPURL=localhost")))
+        Assert.Empty(Directory.GetFiles(Recv))
+    End Sub
+
+    <Fact>
     Public Sub SendSizeNotAMultipleOfItsRecord_EndsNo20AndSendsNothing()
         Srv.User(U, "otc")
         Dim lsSend As String = Prog.Folder("send")
