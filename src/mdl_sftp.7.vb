@@ -569,6 +569,7 @@ L1_PSB_EXIT:
 
         Dim WS_Targetdir As Object              '店コードの分割した値を格納する
         Dim Wl_Loop1 As Integer             'ループカウンタ
+        Dim Wl_SendCnt As Integer           '送信した店コード数
 
         'エラー時の内容格納
         Dim Ws_Name As String
@@ -656,15 +657,21 @@ L1_PSB_EXIT:
                 Ws_ErrMsg = "共通送信処理が異常終了しました。"
                 GoTo L1_PSA_EXIT
             End If
+            Wl_SendCnt = Wl_SendCnt + 1
 L2_PSA_Continue:
         Next
+
+        ' When every code was skipped by the length check nothing was sent, so the local file is
+        ' kept, as for an empty list.
+        If Wl_SendCnt = 0 Then
+            GoTo L3_PSA_EXIT
+        End If
 
         '///// ＰＣ配信依頼データファイル削除処理開始　/////////////////////////////////////
         'ファイルを削除する
         If xFILE.DelFile(Gs_INI_TargetDir & Gs_INI_TargetFile) <> 0 Then
             '異常終了
             Ws_ErrMsg = "送信済ファイルの削除が失敗しました。ファイル名：" & Gs_INI_TargetDir & Gs_INI_TargetFile
-            ' This point is also reached when every code was skipped by the length check.
             Gs_ErrMsg = "エラーNo.25:PCのファイルが削除できませんでした。ファイル名：" & Gs_INI_TargetDir & Gs_INI_TargetFile
             GoTo L1_PSA_EXIT
         End If

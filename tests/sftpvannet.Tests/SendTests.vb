@@ -186,6 +186,11 @@ Public Class SendTests
         Assert.Equal({"123456003.snd.tar=delivery"}, Sent("/12345003/dock"))
         Assert.Empty(Local())
         Assert.Empty(Srv.Names("/kyotsu/info").Where(Function(f) f.Contains("1234500")))
+
+        ' With every code skipped for its length nothing is sent, and the file is kept.
+        File.WriteAllText(Send & "haisin.tar", "delivery")
+        Assert.Equal("OK,", Run("配信ファイル送信", "haisin.tar", "FTP.TARGET_CD=123456002,12345600321"))
+        Assert.Equal({"haisin.tar"}, Local())
     End Sub
 
     <Fact>
