@@ -178,6 +178,10 @@ Public Class ReceiveTests
 
         Assert.Equal({"NewVersion.tar=version"}, Received())
         Assert.Equal(NEW_DATE, File.ReadAllText(lsDates & "NewVersion.date"))
+
+        File.Delete(Recv & "NewVersion.tar")
+        Assert.Equal("OK,", Run("バージョンアップ", "CONNECT.DLVER=V100", "DIRSET.RCV_DATE_DIR=" & lsDates))
+        Assert.Empty(Received())
     End Sub
 
     <Fact>
