@@ -207,8 +207,8 @@ Class clsNetwork
 
     ''' <summary>
     ''' 1 selects passive; 0 and any other value select RELOAD. Until this is called the mode is 0.
-    ''' The value is passed only to FtpFindFirstFile in FtpFindFile and GetFtpFileSize;
-    ''' InternetConnect always receives 0 flags.
+    ''' The value is passed to FtpFindFirstFile in FtpFindFile and GetFtpFileSize, and its passive
+    ''' bit to InternetConnect in FtpConnect.
     ''' </summary>
     Public Sub FtpModeSet(ByVal aiMode As Short)
 
@@ -272,10 +272,13 @@ Class clsNetwork
         While True
             ' Keeps the form responsive between attempts; there is no delay between them.
             System.Windows.Forms.Application.DoEvents()
-            PlFtpHandle = InternetConnect(PlNetHandle, asSvIP, INTERNET_DEFAULT_FTP_PORT, asUsr, asPwd, INTERNET_SERVICE_FTP, 0, 0)
+            PlFtpHandle = InternetConnect(PlNetHandle, asSvIP, INTERNET_DEFAULT_FTP_PORT, asUsr, asPwd, INTERNET_SERVICE_FTP, PlFtpMode And INTERNET_FLAG_PASSIVE, 0)
             ' liLoop starts at 0 and gives up only once it exceeds RETRY (8), so there are 10
             ' attempts (liLoop 0 to 9).
             If PlFtpHandle = 0 And liLoop > RETRY Then
+                ' The session opened above is closed, so a failed connect leaves no handle.
+                liRtn = InternetCloseHandle(PlNetHandle)
+                PlNetHandle = 0
                 Exit Function
             End If
             If PlFtpHandle <> 0 Then
