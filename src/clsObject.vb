@@ -91,6 +91,7 @@ label_err:
 
         End Select
 label_err:
+        If Not liFNo = 0 Then FileClose(liFNo)
 
     End Function
 
@@ -225,6 +226,7 @@ label_err:
         Return True
 label_err:
         laJro = Nothing
+        If Err.Number <> 0 Then lsErr = Err.Number & ":" & Err.Description
         rsMsg = lsErr
 
     End Function
@@ -237,24 +239,30 @@ label_err:
     Public Function ExecCommand(ByRef sCommand As String, ByRef sResult As String) As Boolean
         Dim Ws As Object
         Dim oExecObject As Object
+        Dim lsOut As String = ""
 
         ExecCommand = False
         Ws = CreateObject("WScript.Shell")
         oExecObject = Ws.Exec("%ComSpec% /c " & sCommand)
 
+        ' Standard output is read to its end while the command runs, so a command with more output
+        ' than the pipe holds is not left blocked on it while the loop below waits.
+        If Not oExecObject.StdOut.AtEndOfStream Then
+            lsOut = oExecObject.StdOut.ReadAll
+        End If
         'process is finished yet?
         Do While Not CBool(oExecObject.status)
             System.Windows.Forms.Application.DoEvents()
         Loop
-        ' Any stderr output takes precedence, and stdout is then not read.
+        ' Any stderr output takes precedence over the stdout read above.
         If Not oExecObject.StdErr.AtEndOfStream Then
             'stdErr
             ExecCommand = True
             sResult = oExecObject.StdErr.ReadAll
         Else
-            If Not oExecObject.StdOut.AtEndOfStream Then
+            If lsOut <> "" Then
                 'StdOut
-                sResult = oExecObject.StdOut.ReadAll
+                sResult = lsOut
             End If
             ExecCommand = True
         End If
