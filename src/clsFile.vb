@@ -578,7 +578,11 @@ L_Exit:
         On Error GoTo 0
         Exit Sub
 L_END:
-        ' Any failure to write the log is dropped silently.
+        ' Any failure to write the log is dropped silently. The file it left open is closed, and a
+        ' failure to close it is dropped too.
+        On Error GoTo -1
+        On Error Resume Next
+        If liLogFile <> 0 Then FileClose(liLogFile)
         On Error GoTo 0
     End Sub
 

@@ -145,6 +145,12 @@ Module mdl_vaninfo
             FileClose(lnFileNo)
             lnFileNo = 0
         Catch ex As Exception
+            ' A report cut short is closed and deleted, so the empty file below is sent instead.
+            Try
+                If lnFileNo <> 0 Then FileClose(lnFileNo)
+            Catch
+            End Try
+            Call xFILE.DelFile(lsFlNmRPath)
         End Try
 
         ' If the report could not be written, an empty file is created instead so an upload still
