@@ -222,9 +222,9 @@ Pf_RecvProc_Ext:
 
             '送信ファイル名
             If Gs_INI_KakuteiFlg = "0" Then '確定データ有り
-                strOKUR_FN = "1" & gs_INI_KouCD & gs_INI_TenCD & ".HATYU." & Format(Now, "MMdd") & Format(Now, "HHmmss") & ".dat"
+                strOKUR_FN = "1" & gs_INI_KouCD & gs_INI_TenCD & ".HATYU." & Format(Now, "MMddHHmmss") & ".dat"
             Else
-                strOKUR_FN = "1" & gs_INI_KouCD & gs_INI_TenCD & ".HATYU2." & Format(Now, "MMdd") & Format(Now, "HHmmss") & ".dat"
+                strOKUR_FN = "1" & gs_INI_KouCD & gs_INI_TenCD & ".HATYU2." & Format(Now, "MMddHHmmss") & ".dat"
             End If
             ' This is a wildcard pattern, not a single file name. It is passed to Gf_SendProc as
             ' it stands.
@@ -331,7 +331,7 @@ Pf_SendOHachu_Err:
             End If
 
             '送信ファイル名
-            strOKUR_FN = "2" & gs_INI_KouCD & gs_INI_TenCD & ".IDO." & Format(Now, "MMdd") & Format(Now, "HHmmss") & ".dat"
+            strOKUR_FN = "2" & gs_INI_KouCD & gs_INI_TenCD & ".IDO." & Format(Now, "MMddHHmmss") & ".dat"
             strLocalFNM = xFILE.GetFileName(strOKUR_FN) & "*.tmp"
             ReDim pv_sendfn(1)
             pv_sendfn(1) = gs_INI_TargetDir & gs_INI_TargetFile & "," & strOKUR_FN & "," & CStr(lngFileSize)
@@ -510,6 +510,7 @@ Pf_SendZKyoyu_Err:
         On Error GoTo Pf_SendSRenkei_Err
 
         Pf_SendSRenkei = False
+        Ps_Msg = ""
 
         Pf_LogOutput("送信処理:" & Gs_INI_ProcID, "開始")
 

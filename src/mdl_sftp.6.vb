@@ -44,6 +44,7 @@ Partial Module mdl_sftp
         ' The handler below is reached both by runtime errors and by explicit GoTo. On the GoTo
         ' paths Err.Number is 0, so ls_Msg must carry the reason.
         On Error GoTo Pf_SendOTC_err
+        Ps_Msg = ""
 
         ls_MsgText = "送信処理:" & Gs_INI_ProcID
         Call Pf_LogOutput(ls_MsgText, "開始")
@@ -232,6 +233,7 @@ Pf_SendOTC_err:
         Pf_SendHRenkei_LAN = False
 
         On Error GoTo Pf_SendOTC_err
+        Ps_Msg = ""
 
         ls_MsgText = "送信処理:" & Gs_INI_ProcID & "(LAN)"
         Call Pf_LogOutput(ls_MsgText, "開始")
@@ -487,8 +489,8 @@ Pf_SendOTC_err:
             Dim ls_TmpFile As String
             ' The name is "1", then KouCD and TenCD, then ".HATYU.", then MMddHHmmss, then ".dat".
             ' It has no year and one-second resolution, so two sends in the same second get the
-            ' same name. Now is read twice, so the minute can change between the two Format calls.
-            ls_SrcFile = "1" & Gs_INI_KouCD & Gs_INI_TenCD & ".HATYU." & Format(Now, "MMdd") & Format(Now, "HHmmss") & ".dat"
+            ' same name.
+            ls_SrcFile = "1" & Gs_INI_KouCD & Gs_INI_TenCD & ".HATYU." & Format(Now, "MMddHHmmss") & ".dat"
 
             '一時ファイル名
             ls_TmpFile = xFILE.GetFileName(ls_SrcFile) & "*.tmp"

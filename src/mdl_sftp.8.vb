@@ -26,6 +26,7 @@ Partial Module mdl_sftp
 
         '===== 処理開始 =====
         Pf_LogOutput("送信処理:" & Gs_INI_ProcID, "開始")
+        Ps_Msg = ""
 
         '=====　送信ファイルの存在をチェックする
         wfTargetFileNm = Gs_INI_TargetDir & Gs_INI_TargetFile
