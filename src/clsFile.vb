@@ -41,7 +41,7 @@ Friend Class clsFile
     Public Function ReadIni(ByVal asFilePath As String, ByVal asSecName As String, ByVal asKeyName As String, Optional ByRef asDefault As String = "") As String
         Dim liRet As Integer
         Dim lsRet As String
-        lsRet = Space(CInt(1200))
+        lsRet = Space(1200)
         liRet = GetPrivateProfileString(asSecName, asKeyName, asDefault, lsRet, 1200, asFilePath)
         If liRet > 0 Then
             If InStr(lsRet, Chr(0)) > 0 Then
@@ -399,13 +399,13 @@ L_Exit:
     ''' asReName is a bare name placed in the source's own folder. The vbDirectory check lets this
     ''' rename folders as well as files.
     ''' </summary>
-    Public Function Rename_Renamed(ByRef asFilePath As String, ByRef asReName As String) As Short
+    Public Function RenameFile(ByRef asFilePath As String, ByRef asReName As String) As Short
         Dim liLoop As Short
         Dim liDoingFlg As Short
         Dim lsDestPath As String
-        Rename_Renamed = -1
+        RenameFile = -1
         If Dir(asFilePath, vbDirectory) = "" Then
-            Rename_Renamed = 1
+            RenameFile = 1
             Application.DoEvents()
             Exit Function
         End If
@@ -424,7 +424,7 @@ L_Exit:
         Do While liDoingFlg <= WAITCNT
             Application.DoEvents()
             If Dir(lsDestPath, vbDirectory) <> "" Then
-                Rename_Renamed = 0
+                RenameFile = 0
                 Application.DoEvents()
                 Exit Function
             Else
@@ -497,7 +497,7 @@ L_Exit:
             ReplaceFile = 0
             If File.Exists(asToFilePath) = True Then
                 '既存ファイルのバックアップ
-                If Rename_Renamed(asToFilePath, GetFile(lsBackName)) = -1 Then
+                If RenameFile(asToFilePath, GetFile(lsBackName)) = -1 Then
                     lsErrString = "既存ファイルのバックアップに失敗しました(" & asToFilePath & ")"
                     ReplaceFile = -1
                     Exit Function

@@ -141,13 +141,13 @@ label_err:
         FilePut(liFNo, asLineData)
         FileClose(liFNo)
         ' Setting liFNo to 0 keeps the error handler from closing the file a second time.
-        liFNo = Nothing
+        liFNo = 0
 
         Write1Line = True
         Exit Function
 
 label_err:
-        If Not liFNo = Nothing Then FileClose(liFNo)
+        If Not liFNo = 0 Then FileClose(liFNo)
 
     End Function
 
@@ -205,13 +205,13 @@ label_err:
         laJro = Nothing
 
         'バックアップの作成
-        If PxFLE.Rename_Renamed(asFilePath, PxFLE.GetFile(lsBkfile)) = -1 Then
+        If PxFLE.RenameFile(asFilePath, PxFLE.GetFile(lsBkfile)) = -1 Then
             lsErr = "ファイルのバックアップに失敗しました"
             GoTo label_err
         End If
 
         '最適化ファイルの適用
-        If PxFLE.Rename_Renamed(lsWorkFile, PxFLE.GetFile(asFilePath)) = -1 Then
+        If PxFLE.RenameFile(lsWorkFile, PxFLE.GetFile(asFilePath)) = -1 Then
             lsErr = "最適化後ファイルの適用に失敗しました(" & lsWorkFile & ")"
             GoTo label_err
         End If

@@ -1,6 +1,5 @@
 Option Strict Off
 Option Explicit On
-Imports System.Data.SqlClient
 
 Partial Module mdl_sftp
 	
@@ -120,8 +119,7 @@ Partial Module mdl_sftp
                             End If
                             '
                             ' --- PC上のファイルの名前を変更
-                            'UPGRADE_WARNING: オブジェクト xFILE.Rename() のデフォルト プロパティの解決を確認してください。 詳細については次をクリックしてください: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
-                            If xFILE.Rename_Renamed(Gs_INI_TargetDir & Ww_File_Tmp, Ww_File_Date) = -1 Then
+                            If xFILE.RenameFile(Gs_INI_TargetDir & Ww_File_Tmp, Ww_File_Date) = -1 Then
                                 Ww_ErrMsg = "PCの日付ファイルの名前変更ができませんでした。" _
                                         & "ファイル名：" & Gs_INI_TargetDir & Ww_File_Tmp
                                 Gs_ErrMsg = "エラーNo.22:PCのファイルの名前変更ができませんでした。" _
@@ -199,8 +197,7 @@ Partial Module mdl_sftp
                             End If
                             '
                             ' --- PC上のファイルの名前を変更
-                            'UPGRADE_WARNING: オブジェクト xFILE.Rename() のデフォルト プロパティの解決を確認してください。 詳細については次をクリックしてください: 'ms-help://MS.VSCC.v90/dv_commoner/local/redirect.htm?keyword="6A50421D-15FE-4896-8A1B-2EC21E9037B2"'
-                            If xFILE.Rename_Renamed(Gs_INI_TargetDir & Ww_File_Tmp, Ww_Files(Ww_Kensu)) = -1 Then
+                            If xFILE.RenameFile(Gs_INI_TargetDir & Ww_File_Tmp, Ww_Files(Ww_Kensu)) = -1 Then
                                 Ww_ErrMsg = "PCの店舗ファイルの名前変更ができませんでした。" _
                                         & "ファイル名：" & Gs_INI_TargetDir & Ww_File_Tmp
                                 Gs_ErrMsg = "エラーNo.22:PCのファイルの名前変更ができませんでした。" _

@@ -116,7 +116,7 @@ Partial Module mdl_sftp
                 strPc_filename = strServer_FileName
             End If
 
-            If xFILE.Rename_Renamed(strLocalFNM, strPc_filename) <> 0 Then
+            If xFILE.RenameFile(strLocalFNM, strPc_filename) <> 0 Then
                 If abRenFlg = True Then
                     strMes = "PCのファイル名の変更ができませんでした(" & strLocalFNM & ")"
                     Gs_ErrMsg = "エラーNo.23:PCのファイル名の変更ができませんでした(" & strLocalFNM & ")  ★★エグザンプル株式会社へ連絡してください。センタのファイル名は変更済みです。★★"

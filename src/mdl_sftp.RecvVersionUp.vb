@@ -10,9 +10,9 @@ Partial Module mdl_sftp
 	'備考説明：
 	Private Function Pf_RecvVersionUp() As Boolean
 		
-		' Both run-time errors and explicit failures end at ERROR_Renamed. The function returns
+		' Both run-time errors and explicit failures end at Proc_Err. The function returns
 		' True only after reaching the normal end.
-		On Error GoTo ERROR_Renamed
+		On Error GoTo Proc_Err
 		
 		Dim Rtn As Boolean
 		Dim Ls_msg As String
@@ -35,7 +35,7 @@ Partial Module mdl_sftp
 		Ls_Path = Pf_ChangeDirectory
 		If Ls_Path = "" Then
 			Ls_msg = "FTP送受信対象フォルダが設定できませんでした"
-			GoTo ERROR_Renamed
+			GoTo Proc_Err
 		End If
 		
         '送信ファイル名
@@ -46,14 +46,14 @@ Partial Module mdl_sftp
 		Rtn = Pf_RecvProc(Ls_Path, Ls_FileName, Ls_FileName, False, False, False)
 		If Rtn = False Then
 			Ls_msg = "共通受信処理が異常終了しました。"
-			GoTo ERROR_Renamed
+			GoTo Proc_Err
 		End If
 		
         '受信確認
         If System.IO.File.Exists(Gs_INI_TargetDir & "NewVersion.date") = False Then
 			Ls_msg = "サーバ上に日付情報が存在しないため、最新バージョンを受信できません。"
 			Gs_ErrMsg = "エラーNo.19:センタに指定ファイルがありませんでした。ファイル名：NewVersion.date"
-			GoTo ERROR_Renamed
+			GoTo Proc_Err
 		End If
 		
         Pf_LogOutput(Gs_INI_ProcID, "日付ファイル受信完了 " & Gs_INI_TargetDir & "NewVersion.date")
@@ -102,14 +102,14 @@ Partial Module mdl_sftp
             Rtn = Pf_RecvProc(Ls_Path, Ls_FileName, Ls_FileName, False, False, False)
             If Rtn = False Then
                 Ls_msg = "共通受信処理が異常終了しました。"
-                GoTo ERROR_Renamed
+                GoTo Proc_Err
             End If
 
             '受信確認
             If System.IO.File.Exists(Gs_INI_TargetDir & "NewVersion.tar") = False Then
                 Ls_msg = "サーバ上に最新バージョンファイルがありませんでした。"
                 Gs_ErrMsg = "エラーNo.19:センタに指定ファイルがありませんでした。ファイル名：NewVersion.tar"
-                GoTo ERROR_Renamed
+                GoTo Proc_Err
             End If
 
             ' The marker is copied into DateDir only after the package is confirmed present. A
@@ -120,7 +120,7 @@ Partial Module mdl_sftp
             If xFILE.CopyFile(Gs_INI_TargetDir & "NewVersion.date", Gs_INI_DateDir & "NewVersion.date") = -1 Then
                 Ls_msg = "PCのファイルがコピーできませんでした(" & Gs_INI_TargetDir & "NewVersion.date)"
                 Gs_ErrMsg = "エラーNo.24:PCのファイルがコピーできませんでした。ファイル名：" & Gs_INI_TargetDir & "NewVersion.date"
-                GoTo ERROR_Renamed
+                GoTo Proc_Err
             End If
 
             Pf_LogOutput(Gs_INI_ProcID, "日付ファイルをコピー " & Gs_INI_TargetDir & "NewVersion.date --> " & Gs_INI_DateDir & "NewVersion.date")
@@ -134,7 +134,7 @@ Partial Module mdl_sftp
 			' needs a fresh marker from the server.
 			Ls_msg = "PCのファイルが削除できませんでした(" & Gs_INI_TargetDir & "NewVersion.date)"
 			Gs_ErrMsg = "エラーNo.25:PCのファイルが削除できませんでした。ファイル名：" & Gs_INI_TargetDir & "NewVersion.date"
-			GoTo ERROR_Renamed
+			GoTo Proc_Err
 		End If
 		
 		Pf_LogOutput(Gs_INI_ProcID, "日付ファイルを削除 " & Gs_INI_TargetDir & "NewVersion.date")
@@ -145,7 +145,7 @@ Partial Module mdl_sftp
 		Pf_RecvVersionUp = True
 		Exit Function
 		
-ERROR_Renamed: 
+Proc_Err: 
 		' A non-zero Err.Number means a run-time error. An explicit GoTo arrives with Err.Number =
 		' 0 and only Ls_msg set.
 		If Err.Number <> 0 Then
@@ -179,7 +179,7 @@ ERROR_Renamed:
 	'備考説明：
 	Private Function Pf_RecvBackup() As Boolean
 		
-		On Error GoTo ERROR_Renamed
+		On Error GoTo Proc_Err
 		
 		Dim Rtn As Boolean
 		Dim Ls_msg As String
@@ -198,7 +198,7 @@ ERROR_Renamed:
 		Ls_Path = Pf_ChangeDirectory
 		If Ls_Path = "" Then
 			Ls_msg = "FTP送受信対象フォルダが設定できませんでした"
-			GoTo ERROR_Renamed
+			GoTo Proc_Err
 		End If
 		
 		'送信ファイル名
@@ -208,7 +208,7 @@ ERROR_Renamed:
 		Rtn = Pf_RecvProc(Ls_Path, Ls_FileName, Ls_FileName, False, False, False)
 		If Rtn = False Then
 			Ls_msg = "共通受信処理が異常終了しました。"
-			GoTo ERROR_Renamed
+			GoTo Proc_Err
 		End If
 		
 		'正常終了
@@ -216,7 +216,7 @@ ERROR_Renamed:
 		On Error GoTo 0
 		Pf_RecvBackup = True
 		Exit Function
-ERROR_Renamed: 
+Proc_Err: 
 		
 		If Err.Number <> 0 Then
 			Ps_Msg = "異常終了<" & Err.Number & ">" & Err.Description
@@ -248,7 +248,7 @@ ERROR_Renamed:
 	Private Function Pf_RecvHRenkei() As Boolean
 		
 		
-		On Error GoTo ERROR_Renamed
+		On Error GoTo Proc_Err
 		
 		Dim Rtn As Boolean
 		
@@ -289,7 +289,7 @@ ERROR_Renamed:
             Ls_Path = Pf_ChangeDirectory
             If Ls_Path = "" Then
                 Ls_msg = "FTP送受信対象フォルダが設定できませんでした"
-                GoTo ERROR_Renamed
+                GoTo Proc_Err
             End If
 
 
@@ -305,7 +305,7 @@ ERROR_Renamed:
 
             If Rtn = False Then
                 Ls_msg = "ファイルリスト取得通信に失敗しました"
-                GoTo ERROR_Renamed
+                GoTo Proc_Err
             End If
 
 
@@ -314,7 +314,7 @@ ERROR_Renamed:
 
             If Rtn = False Then
                 Ls_msg = "ファイルリスト生成処理に失敗しました"
-                GoTo ERROR_Renamed
+                GoTo Proc_Err
             End If
 
 
@@ -324,7 +324,7 @@ ERROR_Renamed:
 
             If Rtn = False Then
                 Ls_msg = "ファイル受信通信に失敗しました"
-                GoTo ERROR_Renamed
+                GoTo Proc_Err
             End If
 
 
@@ -345,7 +345,7 @@ ERROR_Renamed:
                     '存在しない
                     Ls_msg = "ファイル受信に失敗しました(" & Ls_Name & ")"
                     Gs_ErrMsg = "エラーNo.17:センタからファイルが受信できませんでした。ファイル名：" & Ls_Name
-                    GoTo ERROR_Renamed
+                    GoTo Proc_Err
                 End If
 
                 'ファイルサイズの比較
@@ -354,7 +354,7 @@ ERROR_Renamed:
                     ' non-numeric size. That case ends with No.21 rather than No.18.
                     Ls_msg = "ファイルサイズが異なります(" & Ls_Name & ")"
                     Gs_ErrMsg = "エラーNo.18:センタのファイルが正常に受信できませんでした。ファイル名：" & Ls_Name
-                    GoTo ERROR_Renamed
+                    GoTo Proc_Err
                 End If
 
                 ' The file already under the final name is deleted before the rename, so the
@@ -365,16 +365,16 @@ ERROR_Renamed:
                 If xFILE.DelFile(Gs_INI_TargetDir & Ls_Name) = -1 Then
                     Ls_msg = "PCのファイルが削除できませんでした(" & Ls_DateFile & ")"
                     Gs_ErrMsg = "エラーNo.25:PCのファイルが削除できませんでした。ファイル名：" & Gs_INI_TargetDir & Ls_Name
-                    GoTo ERROR_Renamed
+                    GoTo Proc_Err
                 End If
 
                 'ファイル名変更(*.tmp --> *.date)
-                If xFILE.Rename_Renamed(Ls_DateFile, Ls_Name) <> 0 Then
-                    ' Rename_Renamed reports success with 0. Any other value stops processing of
+                If xFILE.RenameFile(Ls_DateFile, Ls_Name) <> 0 Then
+                    ' RenameFile reports success with 0. Any other value stops processing of
                     ' all remaining files.
                     Ls_msg = "PCのファイル名の変更ができませんでした(" & Ls_DateFile & ")"
                     Gs_ErrMsg = "エラーNo.22:PCのファイル名の変更ができませんでした。ファイル名：" & Ls_DateFile
-                    GoTo ERROR_Renamed
+                    GoTo Proc_Err
                 End If
 
                 Pf_LogOutput(Gs_INI_ProcID, "受信ファイル名変更 " & Ls_DateFile & " --> " & Ls_Name)
@@ -457,7 +457,7 @@ ERROR_Renamed:
                             ' One store failing here aborts the loop, and later stores in the list
                             ' are not processed in this run.
                             Ls_msg = "店舗ファイルの受信ができませんでした。ファイル名：" & arrSlctTenpo(Li_SlctTenpoCnt) & ".tar"
-                            GoTo ERROR_Renamed
+                            GoTo Proc_Err
                         End If
 
                         '受信確認(実体）
@@ -475,7 +475,7 @@ ERROR_Renamed:
                                 If xFILE.CopyFile(Gs_INI_TargetDir & Ls_DateFile, Gs_INI_DateDir & Ls_DateFile) = -1 Then
                                     Ls_msg = "PCのファイルがコピーできませんでした(" & Gs_INI_TargetDir & Ls_DateFile & ")"
                                     Gs_ErrMsg = "エラーNo.24:PCのファイルがコピーできませんでした。ファイル名：" & Gs_INI_TargetDir & Ls_DateFile
-                                    GoTo ERROR_Renamed
+                                    GoTo Proc_Err
                                 End If
 
                                 Pf_LogOutput(Gs_INI_ProcID, "今回日付ファイルをコピー " & Gs_INI_TargetDir & Ls_DateFile & " --> " & Gs_INI_DateDir & Ls_DateFile)
@@ -490,7 +490,7 @@ ERROR_Renamed:
                         If xFILE.DelFile(Gs_INI_TargetDir & Ls_DateFile) = -1 Then
                             Ls_msg = "PCのファイルが削除できませんでした(" & Gs_INI_TargetDir & Ls_DateFile & ")"
                             Gs_ErrMsg = "エラーNo.25:PCのファイルが削除できませんでした。ファイル名：" & Gs_INI_TargetDir & Ls_DateFile
-                            GoTo ERROR_Renamed
+                            GoTo Proc_Err
                         End If
 
                         Pf_LogOutput(Gs_INI_ProcID, "今回日付ファイルを削除 " & Gs_INI_TargetDir & Ls_DateFile)
@@ -508,7 +508,7 @@ ERROR_Renamed:
 		Exit Function
 		
 		
-ERROR_Renamed: 
+Proc_Err: 
 		If Err.Number <> 0 Then
 			Ps_Msg = "異常終了<" & Err.Number & ">" & Err.Description
 			Pf_LogOutput("受信処理:" & Gs_INI_ProcID, Ps_Msg)

@@ -43,7 +43,7 @@ Partial Module mdl_sftp
 
         ' The handler below is reached both by runtime errors and by explicit GoTo. On the GoTo
         ' paths Err.Number is 0, so ls_Msg must carry the reason.
-        On Error GoTo Pf_SendOTC_err
+        On Error GoTo Pf_SendHRenkei_err
         Ps_Msg = ""
 
         ls_MsgText = "送信処理:" & Gs_INI_ProcID
@@ -61,7 +61,7 @@ Partial Module mdl_sftp
             ls_SendDir = Pf_ChangeDirectory()
             If ls_SendDir = "" Then
                 ls_Msg = "FTP送受信対象フォルダが設定できませんでした"
-                GoTo Pf_SendOTC_err
+                GoTo Pf_SendHRenkei_err
             End If
 
             '一旦ファイルを開いてサイズを取得
@@ -89,7 +89,7 @@ Partial Module mdl_sftp
             '転送先の古書削除
             If Pf_DelProc(ls_SendDir, ls_RenkeiTarName, ls_TgtTarFile) = False Then
                 ls_Msg = "共通削除処理が異常終了しました。"
-                GoTo Pf_SendOTC_err
+                GoTo Pf_SendHRenkei_err
             End If
             Call Pf_LogOutput(Gs_INI_ProcID, "本部連携ファイルの事前削除完了　ファイル名：" & Gs_INI_KouCD & Gs_INI_TenCD & ".tar")
 
@@ -97,14 +97,14 @@ Partial Module mdl_sftp
             '転送先の古書削除
             If Pf_DelProc(ls_SendDir, ls_RenkeiDateFileName, ls_TgtTarFile) = False Then
                 ls_Msg = "共通削除処理が異常終了しました。"
-                GoTo Pf_SendOTC_err
+                GoTo Pf_SendHRenkei_err
             End If
             Call Pf_LogOutput(Gs_INI_ProcID, "本部連携日付ファイルの事前削除完了　ファイル名：" & Gs_INI_KouCD & Gs_INI_TenCD & ".date")
 
             '本部連携ファイル送信
             If Gf_SendProc(ls_SendDir, lst_fields, ls_TmpFile, True) = False Then
                 ls_Msg = "共通送信処理が異常終了しました。"
-                GoTo Pf_SendOTC_err
+                GoTo Pf_SendHRenkei_err
             End If
             Call Pf_LogOutput(Gs_INI_ProcID, "本部連携ファイルの送信完了　ファイル名：" & Gs_INI_KouCD & Gs_INI_TenCD & ".tar")
 
@@ -134,7 +134,7 @@ Partial Module mdl_sftp
             If Gf_SendProc(ls_SendDir, lst_fields, ls_TmpFile, True) = False Then
                 ls_Msg = "日付ファイルの送信ができませんでした。" & _
                 "ファイル名：" & ls_SaveFilePath
-                GoTo Pf_SendOTC_err
+                GoTo Pf_SendHRenkei_err
             End If
             Call Pf_LogOutput(Gs_INI_ProcID, "本部連携日付ファイルの送信完了　ファイル名：" & Gs_INI_KouCD & Gs_INI_TenCD & ".date")
 
@@ -146,7 +146,7 @@ Partial Module mdl_sftp
                 ' still empty.
                 Gs_ErrMsg = "エラーNo.25:PCのファイルが削除できませんでした。" & _
                 "ファイル名：" & ls_SaveFilePath
-                GoTo Pf_SendOTC_err
+                GoTo Pf_SendHRenkei_err
             End If
             Call Pf_LogOutput(Gs_INI_ProcID, "PCの日付ファイルの削除完了　ファイル名：" & ls_SaveFilePath)
 
@@ -156,7 +156,7 @@ Partial Module mdl_sftp
                 "ファイル名：" & Gs_INI_TargetDir & Gs_INI_TargetFile
                 Gs_ErrMsg = "エラーNo.25:PCのファイルが削除できませんでした。" & _
                 "ファイル名：" & Gs_INI_TargetDir & Gs_INI_TargetFile
-                GoTo Pf_SendOTC_err
+                GoTo Pf_SendHRenkei_err
             End If
             Call Pf_LogOutput(Gs_INI_ProcID, "PCの送信済みファイルの削除完了　ファイル名：" & Gs_INI_TargetDir & Gs_INI_TargetFile)
         End If
@@ -170,7 +170,7 @@ Partial Module mdl_sftp
 
 ' The return value stays False from the start of the function. These functions never clear
 ' Gs_ErrMsg, so a message that is already set is kept.
-Pf_SendOTC_err:
+Pf_SendHRenkei_err:
         If Err.Number <> 0 Then
             Ps_Msg = "異常終了" & "<" & Err.Number & ">" & Err.Description
             ls_MsgText = "送信処理:" & Gs_INI_ProcID
@@ -232,7 +232,7 @@ Pf_SendOTC_err:
         '処理済みフラグ
         Pf_SendHRenkei_LAN = False
 
-        On Error GoTo Pf_SendOTC_err
+        On Error GoTo Pf_SendHRenkei_LAN_err
         Ps_Msg = ""
 
         ls_MsgText = "送信処理:" & Gs_INI_ProcID & "(LAN)"
@@ -258,7 +258,7 @@ Pf_SendOTC_err:
                 "コピー先フォルダ:" & Gs_INI_SendSv
                 Gs_ErrMsg = "エラーNo.25:指定サーバへ本部連携ファイルがコピーできませんでした。" & _
                 "ファイル名：" & ls_TgtTarFile
-                GoTo Pf_SendOTC_err
+                GoTo Pf_SendHRenkei_LAN_err
             End If
 
             ' Equal byte size is the only check on the copy. A mismatch stops the run before the
@@ -268,7 +268,7 @@ Pf_SendOTC_err:
                 "ファイル名：" & ls_TgtTarFile
                 Gs_ErrMsg = "エラーNo.26:指定サーバへ本部連携ファイルが正常にコピーできませんでした。" & _
                 "ファイル名：" & ls_TgtTarFile
-                GoTo Pf_SendOTC_err
+                GoTo Pf_SendHRenkei_LAN_err
             End If
 
             Call Pf_LogOutput(Gs_INI_ProcID & "(LAN)", _
@@ -281,18 +281,18 @@ Pf_SendOTC_err:
                 "ファイル名：" & ls_RenkeiTarName
                 Gs_ErrMsg = "エラーNo.29:指定サーバのファイルが削除できませんでした。" & _
                 "ファイル名：" & ls_RenkeiTarName
-                GoTo Pf_SendOTC_err
+                GoTo Pf_SendHRenkei_LAN_err
             End If
             Call Pf_LogOutput(Gs_INI_ProcID & "(LAN)", _
                               "サーバファイルの削除　ファイル名：" & Gs_INI_SendSv & ls_RenkeiTarName)
 
             ' The new name is given without a folder. The file stays in SendSv.
-            If xFILE.Rename_Renamed(Gs_INI_SendSv & ls_TmpTarName, ls_RenkeiTarName) = -1 Then
+            If xFILE.RenameFile(Gs_INI_SendSv & ls_TmpTarName, ls_RenkeiTarName) = -1 Then
                 ls_Msg = "指定サーバの本部連携データのファイル名が変更できませんでした。" & _
                 "ファイル名：" & Gs_INI_SendSv & ls_TmpTarName
                 Gs_ErrMsg = "エラーNo.30:指定サーバのファイル名が変更できませんでした。" & _
                 "ファイル名：" & Gs_INI_SendSv & ls_TmpTarName
-                GoTo Pf_SendOTC_err
+                GoTo Pf_SendHRenkei_LAN_err
             End If
 
             Call Pf_LogOutput(Gs_INI_ProcID & "(LAN)", _
@@ -320,7 +320,7 @@ Pf_SendOTC_err:
                          "ファイル名：" & ls_TgtTarFile & _
                          "コピー先フォルダ:" & Gs_INI_SendSv
                 Gs_ErrMsg = "エラーNo.32:指定サーバへファイルがコピーできませんでした。ファイル名：" & ls_TgtTarFile
-                GoTo Pf_SendOTC_err
+                GoTo Pf_SendHRenkei_LAN_err
             End If
 
             ll_size = FileLen(Gs_INI_SendSv & ls_TmpTarName)
@@ -338,17 +338,17 @@ Pf_SendOTC_err:
                     "ファイル名：" & Gs_INI_SendSv & ls_RenkeiDateFileName
                     Gs_ErrMsg = "エラーNo.29:指定サーバのファイルが削除できませんでした。" & _
                     "ファイル名：" & Gs_INI_SendSv & ls_RenkeiDateFileName
-                    GoTo Pf_SendOTC_err
+                    GoTo Pf_SendHRenkei_LAN_err
                 End If
                 Call Pf_LogOutput(Gs_INI_ProcID & "(LAN)", _
                                   "サーバファイルの削除　ファイル名：" & Gs_INI_SendSv & ls_RenkeiDateFileName)
 
-                If xFILE.Rename_Renamed(Gs_INI_SendSv & ls_TmpTarName, ls_RenkeiDateFileName) = -1 Then
+                If xFILE.RenameFile(Gs_INI_SendSv & ls_TmpTarName, ls_RenkeiDateFileName) = -1 Then
                     ls_Msg = "指定サーバの本部連携ファイルのファイル名が変更できませんでした。" & _
                     "ファイル名：" & Gs_INI_SendSv & ls_TmpTarName
                     Gs_ErrMsg = "エラーNo.30:指定サーバのファイル名が変更できませんでした。" & _
                     "ファイル名：" & Gs_INI_SendSv & ls_TmpTarName
-                    GoTo Pf_SendOTC_err
+                    GoTo Pf_SendHRenkei_LAN_err
                 End If
 
                 Call Pf_LogOutput(Gs_INI_ProcID & "(LAN)", _
@@ -362,7 +362,7 @@ Pf_SendOTC_err:
                 ls_Msg = "指定サーバへ本部連携 日付ファイルが正常にコピーできませんでした。" & _
                 "ファイル名：" & ls_TgtTarFile
                 Gs_ErrMsg = "エラーNo.33:指定サーバへファイルが正常にコピーできませんでした。ファイル名：" & ls_TgtTarFile
-                GoTo Pf_SendOTC_err
+                GoTo Pf_SendHRenkei_LAN_err
             End If
 
             '送信済みファイル削除へ
@@ -371,7 +371,7 @@ Pf_SendOTC_err:
                 "ファイル名：" & Gs_INI_TargetDir & Gs_INI_TargetFile
                 Gs_ErrMsg = "エラーNo.25:PCのファイルが削除できませんでした。" & _
                 "ファイル名：" & Gs_INI_TargetDir & Gs_INI_TargetFile
-                GoTo Pf_SendOTC_err
+                GoTo Pf_SendHRenkei_LAN_err
             End If
             Call Pf_LogOutput(Gs_INI_ProcID, "PCのコピー済みファイルの削除完了　ファイル名：" & _
                               Gs_INI_TargetDir & Gs_INI_TargetFile)
@@ -384,7 +384,7 @@ Pf_SendOTC_err:
         On Error GoTo 0
         Exit Function
 
-Pf_SendOTC_err:
+Pf_SendHRenkei_LAN_err:
         If Err.Number <> 0 Then
             Ps_Msg = "異常終了" & "<" & Err.Number & ">" & Err.Description
             ls_MsgText = "送信処理:" & Gs_INI_ProcID & "(LAN)"
