@@ -29,32 +29,32 @@ Class clsNetwork
     ' Ping用定数
     Private Const IP_SUCCESS As Integer = 0
     Private Const IP_STATUS_BASE As Integer = 11000
-    Private Const IP_BUF_TOO_SMALL As Integer = (11000 + 1)
-    Private Const IP_DEST_NET_UNREACHABLE As Integer = (11000 + 2)
-    Private Const IP_DEST_HOST_UNREACHABLE As Integer = (11000 + 3)
-    Private Const IP_DEST_PROT_UNREACHABLE As Integer = (11000 + 4)
-    Private Const IP_DEST_PORT_UNREACHABLE As Integer = (11000 + 5)
-    Private Const IP_NO_RESOURCES As Integer = (11000 + 6)
-    Private Const IP_BAD_OPTION As Integer = (11000 + 7)
-    Private Const IP_HW_ERROR As Integer = (11000 + 8)
-    Private Const IP_PACKET_TOO_BIG As Integer = (11000 + 9)
-    Private Const IP_REQ_TIMED_OUT As Integer = (11000 + 10)
-    Private Const IP_BAD_REQ As Integer = (11000 + 11)
-    Private Const IP_BAD_ROUTE As Integer = (11000 + 12)
-    Private Const IP_TTL_EXPIRED_TRANSIT As Integer = (11000 + 13)
-    Private Const IP_TTL_EXPIRED_REASSEM As Integer = (11000 + 14)
-    Private Const IP_PARAM_PROBLEM As Integer = (11000 + 15)
-    Private Const IP_SOURCE_QUENCH As Integer = (11000 + 16)
-    Private Const IP_OPTION_TOO_BIG As Integer = (11000 + 17)
-    Private Const IP_BAD_DESTINATION As Integer = (11000 + 18)
-    Private Const IP_ADDR_DELETED As Integer = (11000 + 19)
-    Private Const IP_SPEC_MTU_CHANGE As Integer = (11000 + 20)
-    Private Const IP_MTU_CHANGE As Integer = (11000 + 21)
-    Private Const IP_UNLOAD As Integer = (11000 + 22)
-    Private Const IP_ADDR_ADDED As Integer = (11000 + 23)
-    Private Const IP_GENERAL_FAILURE As Integer = (11000 + 50)
-    Private Const MAX_IP_STATUS As Integer = 11000 + 50
-    Private Const IP_PENDING As Integer = (11000 + 255)
+    Private Const IP_BUF_TOO_SMALL As Integer = (IP_STATUS_BASE + 1)
+    Private Const IP_DEST_NET_UNREACHABLE As Integer = (IP_STATUS_BASE + 2)
+    Private Const IP_DEST_HOST_UNREACHABLE As Integer = (IP_STATUS_BASE + 3)
+    Private Const IP_DEST_PROT_UNREACHABLE As Integer = (IP_STATUS_BASE + 4)
+    Private Const IP_DEST_PORT_UNREACHABLE As Integer = (IP_STATUS_BASE + 5)
+    Private Const IP_NO_RESOURCES As Integer = (IP_STATUS_BASE + 6)
+    Private Const IP_BAD_OPTION As Integer = (IP_STATUS_BASE + 7)
+    Private Const IP_HW_ERROR As Integer = (IP_STATUS_BASE + 8)
+    Private Const IP_PACKET_TOO_BIG As Integer = (IP_STATUS_BASE + 9)
+    Private Const IP_REQ_TIMED_OUT As Integer = (IP_STATUS_BASE + 10)
+    Private Const IP_BAD_REQ As Integer = (IP_STATUS_BASE + 11)
+    Private Const IP_BAD_ROUTE As Integer = (IP_STATUS_BASE + 12)
+    Private Const IP_TTL_EXPIRED_TRANSIT As Integer = (IP_STATUS_BASE + 13)
+    Private Const IP_TTL_EXPIRED_REASSEM As Integer = (IP_STATUS_BASE + 14)
+    Private Const IP_PARAM_PROBLEM As Integer = (IP_STATUS_BASE + 15)
+    Private Const IP_SOURCE_QUENCH As Integer = (IP_STATUS_BASE + 16)
+    Private Const IP_OPTION_TOO_BIG As Integer = (IP_STATUS_BASE + 17)
+    Private Const IP_BAD_DESTINATION As Integer = (IP_STATUS_BASE + 18)
+    Private Const IP_ADDR_DELETED As Integer = (IP_STATUS_BASE + 19)
+    Private Const IP_SPEC_MTU_CHANGE As Integer = (IP_STATUS_BASE + 20)
+    Private Const IP_MTU_CHANGE As Integer = (IP_STATUS_BASE + 21)
+    Private Const IP_UNLOAD As Integer = (IP_STATUS_BASE + 22)
+    Private Const IP_ADDR_ADDED As Integer = (IP_STATUS_BASE + 23)
+    Private Const IP_GENERAL_FAILURE As Integer = (IP_STATUS_BASE + 50)
+    Private Const MAX_IP_STATUS As Integer = IP_STATUS_BASE + 50
+    Private Const IP_PENDING As Integer = (IP_STATUS_BASE + 255)
     Private Const PING_TIMEOUT As Integer = 500
     Private Const WS_VERSION_REQD As Integer = &H101
     Private Const MIN_SOCKETS_REQD As Integer = 1
@@ -339,10 +339,7 @@ Class clsNetwork
     ''' FtpDeleteFile is declared As Boolean here, so its result is returned as is.
     ''' </summary>
     Public Function FtpFileDelete(ByVal asFileName As String) As Boolean
-        Dim llBet As Boolean
-        FtpFileDelete = False
-        llBet = FtpDeleteFile(PlFtpHandle, asFileName)
-        FtpFileDelete = llBet
+        FtpFileDelete = FtpDeleteFile(PlFtpHandle, asFileName)
     End Function
 
     ''' <summary>

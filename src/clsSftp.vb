@@ -30,32 +30,23 @@ Friend Class clsSftp
     End Sub
 
     Public Sub SetWorkDir(ByRef asWorkDir As String)
-        Dim lsTmp As String
-
-        lsTmp = asWorkDir
         ' Appends a trailing backslash when it is missing, so file names can be concatenated
         ' directly: C:\work becomes C:\work\. An empty value becomes a lone backslash.
-        Ps_WorkDir = lsTmp & IIf(Right(lsTmp, 1) = "\", "", "\")
+        Ps_WorkDir = asWorkDir & IIf(Right(asWorkDir, 1) = "\", "", "\")
 
     End Sub
 
     Public Function GetWorkDir() As String
-        Dim lsTmp As String
-        lsTmp = Ps_WorkDir
-        GetWorkDir = lsTmp
+        GetWorkDir = Ps_WorkDir
     End Function
 
     Private Function GetUserID() As String
-        Dim lsTmp As String
-
         '設定ファイルの読込
         Gf_ReadIni()
 
         ' Uses only the first five characters of Gs_INI_KouCD, followed by all of Gs_INI_TenCD:
         ' ABCDEFG and 12 give ABCDE12.
-        lsTmp = Mid(Gs_INI_KouCD, 1, 5) & Gs_INI_TenCD
-
-        GetUserID = lsTmp
+        GetUserID = Mid(Gs_INI_KouCD, 1, 5) & Gs_INI_TenCD
 
     End Function
 
@@ -720,8 +711,8 @@ PROC_ERR:
         Dim lsChkFileNm As String
         Dim lsFileList As String
         Dim lsRet2 As String
-        Dim lsRenameTo As String
         Dim lsRenameFrom As String
+        Dim lsRenameTo As String
         Dim lbFlg As Boolean
         Dim lbVd As Boolean
         Dim lsNow As Date
@@ -783,20 +774,20 @@ PROC_ERR:
         'ファイル名変更コマンド書込
         ' 0:既存ファイルを退避(-SV)
         If aiRenFlg = 0 Then
-            lsRenameTo = xFILE.GetFile(asRenameFiles)
-            lsRenameFrom = xFILE.GetFile(asRenameFiles) & "-SV"
-            lsTmp = "ren " & lsRenameTo & " " & lsRenameFrom & vbCrLf
-        ElseIf aiRenFlg = 1 Then
-            lsRenameTo = xFILE.GetFileName(asRenameFiles) & ".tmp"
             lsRenameFrom = xFILE.GetFile(asRenameFiles)
-            lsTmp = "ren " & lsRenameTo & " " & lsRenameFrom & vbCrLf
+            lsRenameTo = xFILE.GetFile(asRenameFiles) & "-SV"
+            lsTmp = "ren " & lsRenameFrom & " " & lsRenameTo & vbCrLf
+        ElseIf aiRenFlg = 1 Then
+            lsRenameFrom = xFILE.GetFileName(asRenameFiles) & ".tmp"
+            lsRenameTo = xFILE.GetFile(asRenameFiles)
+            lsTmp = "ren " & lsRenameFrom & " " & lsRenameTo & vbCrLf
         End If
         FilePut(fn, lsTmp)
 
         ' The listing uses the source name plus *, so after a flag 0 rename the new name (source
         ' plus -SV) appears in it too. The length comparison below tells that entry apart from the
         ' source.
-        lsChkFileNm = lsRenameTo & "*"
+        lsChkFileNm = lsRenameFrom & "*"
         lsTmp = "dir " & lsChkFileNm & vbCrLf
         FilePut(fn, lsTmp)
 
@@ -858,7 +849,7 @@ PROC_ERR:
                 If File.Exists(lsFileLst) = False Then
                     pf_LogOutput("RenCommand", "ファイルリスト存在確認⇒ＮＧ")
                     If aiRenFlg = 0 Then
-                        Gs_ErrMsg = "エラーNo.36:センタファイル名変更確認ができませんでした。(変更対象：" & lsRenameTo & ")  " & _
+                        Gs_ErrMsg = "エラーNo.36:センタファイル名変更確認ができませんでした。(変更対象：" & lsRenameFrom & ")  " & _
                                     "★★エグザンプル社へ連絡してください。センタのファイル名は変更されている可能性があります★★"
                     Else
                         Gs_ErrMsg = "エラーNo.36:センタファイル名変更確認ができませんでした。もう一度送信してください。"
@@ -869,7 +860,7 @@ PROC_ERR:
                     If xFILE.FileOpen_Retry(lsFileLst, fn, 1) = False Then
                         pf_LogOutput("RenCommand", "ファイルがオープンできませんでした。ファイル名：" & lsFileLst)
                         If aiRenFlg = 0 Then
-                            Gs_ErrMsg = "エラーNo.36:センタファイル名変更確認ができませんでした。(変更対象：" & lsRenameTo & ")  " & _
+                            Gs_ErrMsg = "エラーNo.36:センタファイル名変更確認ができませんでした。(変更対象：" & lsRenameFrom & ")  " & _
                                         "★★エグザンプル社へ連絡してください。センタのファイル名は変更されている可能性があります★★"
                         Else
                             Gs_ErrMsg = "エラーNo.36:センタファイル名変更確認ができませんでした。もう一度送信してください。"
@@ -895,13 +886,13 @@ PROC_ERR:
                                 lvFile = split2(lsRet, " ")
                                 If UBound(lvFile) >= 8 Then
                                     '名前が変更出来てるか確認
-                                    If InStr(lvFile(enmFile.FileName), lsRenameTo) <> 0 Then
+                                    If InStr(lvFile(enmFile.FileName), lsRenameFrom) <> 0 Then
                                         ' InStr alone would also match the renamed file. With
                                         ' source A.dat, the entry A.dat-SV contains it but is 8
                                         ' characters long against 5. Only an entry of equal
                                         ' length, that is an identical name, marks the rename as
                                         ' not done.
-                                        If Len(lvFile(enmFile.FileName)) = Len(lsRenameTo) Then
+                                        If Len(lvFile(enmFile.FileName)) = Len(lsRenameFrom) Then
                                             lbChkFlg = False
                                             Exit Do
                                         End If
@@ -923,7 +914,7 @@ PROC_ERR:
                             Exit For
                         Else
                             pf_LogOutput("RenCommand", "Dirコマンドが失敗しています。ファイルリストが取得できていません。")
-                            Gs_ErrMsg = "エラーNo.36:センタファイル名変更確認ができませんでした。(変更対象：" & lsRenameTo & ")  " & _
+                            Gs_ErrMsg = "エラーNo.36:センタファイル名変更確認ができませんでした。(変更対象：" & lsRenameFrom & ")  " & _
                                         "★★エグザンプル社へ連絡してください。センタのファイルを確認してください。★★"
                             'テスト用 既存を残す。
                             lsNow = Now
@@ -975,7 +966,7 @@ PROC_ERR:
         ' lbChkFlg is False only when the source name was still listed, meaning the rename did not
         ' take effect on the server.
         If lbChkFlg = False Then
-            lsErr = "サーバファイル名の変更処理が失敗しました(" & lsRenameTo & ")"
+            lsErr = "サーバファイル名の変更処理が失敗しました(" & lsRenameFrom & ")"
             Gs_ErrMsg = "エラーNo.11:センタのファイル名が変更できませんでした。もう一度通信してください。"
             GoTo PROC_ERR
         Else
@@ -1842,7 +1833,6 @@ PROC_ERR:
         Dim liCnt As Integer = 0
 
         Dim lasVal() As String
-        Dim lasRetVal() As String
 
         Do
             liDelimiterStartPos = InStr(liSrcStartPos, strSrc, strDelimiter)
@@ -1863,8 +1853,7 @@ PROC_ERR:
 
         Loop While liDelimiterStartPos <> 0
 
-        lasRetVal = lasVal
-        Return lasRetVal
+        Return lasVal
 
     End Function
 

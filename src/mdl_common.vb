@@ -112,8 +112,7 @@ Module mdl_common
         Gs_SysPath = My.Application.Info.DirectoryPath
         ' Drops a trailing "\" so the joins below, which add their own, never double it.
         If VB.Right(Gs_SysPath, 1) = "\" Then Gs_SysPath = VB.Left(Gs_SysPath, Len(Gs_SysPath) - 1)
-        ' This literal is the same name as FILE_FLG_EXP, so keep the two equal.
-        Gs_FlgPath = Gs_SysPath & "\" & "CONNECT.TXT"
+        Gs_FlgPath = Gs_SysPath & "\" & FILE_FLG_EXP
         ' The flag file is set to NG before any work, so a crash or early exit anywhere leaves NG
         ' in it. Only the success branch below replaces it with OK.
         Gf_FlgOutput(Gs_FlgPath, Gc_NG, "例外エラーが発生しました。")

@@ -51,8 +51,8 @@ Partial Module mdl_sftp
         End If
 
         Dim Ps_ServerDate As String, Ps_PCDate As String
-        Dim Pf_RecvMOTHR As Boolean
-        Pf_RecvMOTHR = False
+        Dim Pb_RecvMOTHR As Boolean
+        Pb_RecvMOTHR = False
         ' With no local date file there is nothing to compare, so the latest data is always
         ' fetched.
         If File.Exists(Gs_INI_DateDir & "999999001MOTHR.date") Then
@@ -65,23 +65,23 @@ Partial Module mdl_sftp
             ' A server date that cannot be parsed forces a download rather than trusting the
             ' comparison.
             If Not IsDate(Ps_ServerDate) Then
-                Pf_RecvMOTHR = True
+                Pb_RecvMOTHR = True
             Else
                 ' Both values are Strings, so this compares text character by character, not as
                 ' dates. It works only while both files use the same fixed-width format. An empty
                 ' local value sorts before any server text, so the data is fetched again;
                 ' identical text skips the download.
                 If Ps_PCDate < Ps_ServerDate Then
-                    Pf_RecvMOTHR = True
+                    Pb_RecvMOTHR = True
                 End If
             End If
 
         Else
-            Pf_RecvMOTHR = True
+            Pb_RecvMOTHR = True
         End If
 
         '更新あり
-        If Pf_RecvMOTHR Then
+        If Pb_RecvMOTHR Then
             PS_RecvFilter = "999999001MOTHR*.tmp.Z"
             '最新データを取得
             If Pf_RecvProc(PS_RemotePath, PS_RecvFilter, PS_RecvFilter, _

@@ -216,23 +216,23 @@ NormalProc:
     Private Function Pf_GetVanVer() As String
 
         Dim lcnMdb As New OleDbConnection
-        Dim lsCnStr As String
+        Dim lsVanDir As String
         Dim lsMDB As String
         Dim lsVer As String = ""
 
         ' An empty directory setting means the system path. A missing trailing backslash is added
         ' before file names are appended.
         If Gs_INI_VANDir = "" Then
-            lsCnStr = Gs_SysPath & "\"
+            lsVanDir = Gs_SysPath & "\"
         Else
             If Right(Gs_INI_VANDir, 1) <> "\" Then
-                lsCnStr = Gs_INI_VANDir & "\"
+                lsVanDir = Gs_INI_VANDir & "\"
             Else
-                lsCnStr = Gs_INI_VANDir
+                lsVanDir = Gs_INI_VANDir
             End If
         End If
 
-        lsMDB = lsCnStr & Pc_FILE_VAN_DB
+        lsMDB = lsVanDir & Pc_FILE_VAN_DB
         If (Not File.Exists(lsMDB)) Then
             GoTo ErrorProc
         End If
@@ -253,7 +253,7 @@ NormalProc:
         lcnMdb = Nothing
 
         ' Both the database and the program file must exist for a valid environment.
-        If (Not File.Exists(lsCnStr & Pc_FILE_VAN_PG)) Then   'INSTALLチェック
+        If (Not File.Exists(lsVanDir & Pc_FILE_VAN_PG)) Then   'INSTALLチェック
             GoTo ErrorProc
         End If
 
@@ -280,7 +280,7 @@ NormalProc:
         Dim lcnMdb As New OleDbConnection
         Dim lcmmdDB As New OleDbCommand
         Dim lcmmdRes As New OleDbCommand
-        Dim lsCnStr As String
+        Dim lsResNm As String
         Dim lsSQL As String
         Dim lsPresCd As String
         Dim lcolDB As OleDbDataReader
@@ -368,13 +368,13 @@ NormalProc:
         lbReseLink = True
 
         If Not lcolDB.HasRows Then
-            lsCnStr = "ERR"
+            lsResNm = "ERR"
         Else
             lcolDB.Read()
             If IsDBNull(lcolDB.Item("レセコン")) Then
-                lsCnStr = "ERR"
+                lsResNm = "ERR"
             Else
-                lsCnStr = lcolDB.Item("レセコン").ToString
+                lsResNm = lcolDB.Item("レセコン").ToString
             End If
         End If
         lcolDB.Close()
@@ -386,7 +386,7 @@ NormalProc:
         lbVanDB = False
 
         asVanSys = lsPresCd
-        asVanRes = lsCnStr
+        asVanRes = lsResNm
 
         Pf_GetPresNm = True
         GoTo NormalProc
